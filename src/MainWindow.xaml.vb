@@ -423,6 +423,7 @@ Public Class MainWindow
       ' window does not stay above the dialog.
       Topmost = False
       Dim Abt As New winAbout
+      Abt.Owner = Me
       Abt.ShowDialog()
       Topmost = Top
     Catch ex As Exception
@@ -450,6 +451,7 @@ Public Class MainWindow
     Try
       Dim Top As Boolean = Topmost
       Dim Setting As New winSettings
+      Setting.Owner = Me
       Topmost = False
       Setting.ShowDialog()
       Topmost = Top
