@@ -51,8 +51,9 @@ Public Class ProData
       m_TitleList.Add(New TitleID With {.Title = Profile.Title, .ID = Profile.ID})
 
       ' Reported only when the percentage changes, so a large collection doesn't flood the window.
-      If (I + 1) * 100 \ Profiles.Count > Percent Then
-        Percent = (I + 1) * 100 \ Profiles.Count
+      Dim NewPercent As Integer = (I + 1) * 100 \ Profiles.Count
+      If NewPercent > Percent Then
+        Percent = NewPercent
         ReportProgress(Percent)
       End If
     Next

@@ -57,9 +57,10 @@ Public Class clsJolieServer
 
   ''' <summary>Starts the stand-in on the address given, or the settings' default, until Enter.</summary>
   Public Shared Sub Main(Args As String())
-    Dim Server As New clsJolieServer(If(Args.Length > 0, Args(0), DefaultAddress))
+    Dim Address As String = If(Args.Length > 0, Args(0), DefaultAddress)
+    Dim Server As New clsJolieServer(Address)
     Server.Start()
-    Console.WriteLine($"HTTPJolie stand-in {Version} listening on {If(Args.Length > 0, Args(0), DefaultAddress)}; Enter stops it.")
+    Console.WriteLine($"HTTPJolie stand-in {Version} listening on {Address}; Enter stops it.")
     Console.ReadLine()
     Server.Stop()
   End Sub
