@@ -11,14 +11,13 @@ Public Class ProData
   End Structure
 
   Private m_FileName As String
-  Private ReadOnly m_TitleList As New List(Of TitleID)
 
   ''' <summary>Profile ID to profile, holding whatever has been read so far.</summary>
   Public ReadOnly Property ProfilerDictionary As New Dictionary(Of String, clsProfile)
 
   Public ReadOnly Property TitleList As TitleID()
     Get
-      Return m_TitleList.ToArray
+      Return ProfilerDictionary.Values.Select(Function(P) New TitleID With {.Title = P.Title, .ID = P.ID}).ToArray
     End Get
   End Property
 
@@ -48,7 +47,6 @@ Public Class ProData
         .RatingDetails = If(DVD.<RatingDetails>.Value, "")}
 
       ProfilerDictionary.Add(Profile.ID, Profile)
-      m_TitleList.Add(New TitleID With {.Title = Profile.Title, .ID = Profile.ID})
 
       ' Reported only when the percentage changes, so a large collection doesn't flood the window.
       Dim NewPercent As Integer = (I + 1) * 100 \ Profiles.Count
