@@ -44,9 +44,10 @@ Public Class MainWindow
       Loader.Title = "Select exported collection"
 
       If Loader.ShowDialog Then
-        ' The menu stays disabled until loading completes, so a second file cannot start loading
-        ' meanwhile.
+        ' The menu and Run check stay disabled until loading completes, so neither a second file
+        ' nor a check can start meanwhile.
         mnuMain.IsEnabled = False
+        btnRun.IsEnabled = False
 
         m_objData = New ProData
         AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
@@ -78,6 +79,7 @@ Public Class MainWindow
     Try
       m_Dict = m_objData.ProfilerDictionary
       m_List = m_objData.TitleList
+      If Not IsNothing(e.Error) Then clsError.ShowError(e.Error)
 
       If e.Cancelled Then
         mnuShowProcessing.Header = $"Aborted!"
@@ -106,10 +108,10 @@ Public Class MainWindow
       'Build the key
       Dim Key As String
       m_Count += 1
-      ' The running count makes every key unique, so two profiles with the same corrected text
-      ' both get an entry ("Alien1", "Alien2"). The SortedList keeps them ordered by corrected
-      ' text, not by profile.
-      Key = $"{NewData.newData}{m_Count}"
+      ' The running count, padded to a fixed width, makes every key unique, so two profiles with
+      ' the same corrected text both get an entry, and "Alien" plus 12 never meets "Alien1" plus 2.
+      ' The SortedList keeps them ordered by corrected text, not by profile.
+      Key = $"{NewData.newData}{m_Count:D10}"
 
       m_DataList.Add(Key, NewData) 'Add it to the collection
     Catch ex As Exception
@@ -547,6 +549,11 @@ Public Class MainWindow
 
   Private Async Sub btnRun_Click(sender As Object, e As RoutedEventArgs) Handles btnRun.Click
     Try
+      ' The field choice, Run check and Open stay disabled until the check completes, so no second
+      ' run, field change or new collection reaches the list and flags that the check uses.
+      spSelection.IsEnabled = False
+      btnRun.IsEnabled = False
+      mnuOpen.IsEnabled = False
       m_DataList.Clear()
       lstCheck.Items.Clear()
       ' Resetting the count makes keys start again at 1 for each run.
@@ -565,6 +572,10 @@ Public Class MainWindow
 
     Catch ex As Exception
       clsError.ShowError(ex)
+    Finally
+      spSelection.IsEnabled = True
+      btnRun.IsEnabled = True
+      mnuOpen.IsEnabled = True
     End Try
   End Sub
 
