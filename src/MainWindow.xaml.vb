@@ -51,7 +51,7 @@ Public Class MainWindow
 
         m_objData = New ProData
         AddHandler m_objData.ProgressChanged, AddressOf objData_ProgressChanged
-        AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkedCompleted
+        AddHandler m_objData.RunWorkerCompleted, AddressOf objData_RunWorkerCompleted
 
         mnuShowProcessing.Header = "Loading the xml file"
         pbarLoad.Value = 0
@@ -75,7 +75,7 @@ Public Class MainWindow
     End Try
   End Sub
 
-  Private Sub objData_RunWorkedCompleted(sender As Object, e As ComponentModel.RunWorkerCompletedEventArgs)
+  Private Sub objData_RunWorkerCompleted(sender As Object, e As ComponentModel.RunWorkerCompletedEventArgs)
     Try
       m_Dict = m_objData.ProfilerDictionary
       m_List = m_objData.TitleList
@@ -369,7 +369,7 @@ Public Class MainWindow
         Next
 
         If Not IsNothing(NewData) Then
-          If clsSettings.CopyOnDBl Then AutoIt.AutoItX.ClipPut(NewData)
+          If clsSettings.CopyOnDbl Then AutoIt.AutoItX.ClipPut(NewData)
         End If
 
         If Not IsNothing(NewData) AndAlso clsSettings.EditOnDbl Then
@@ -508,7 +508,7 @@ Public Class MainWindow
     End Try
   End Sub
 
-  Dim m_InputLen As String
+  Dim m_InputWord As String
   ''' <summary>
   ''' Removes one non-word character from the front, or else from the back, and repeats until
   ''' nothing changes or one character is left: "(Alien)" gives "Alien)" and then "Alien".
@@ -518,7 +518,7 @@ Public Class MainWindow
 
     Try
       If Not Looped Then
-        m_InputLen = word
+        m_InputWord = word
       End If
 
       If word.Length > 1 Then

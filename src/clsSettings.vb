@@ -11,7 +11,7 @@ Public Class clsSettings
 
   Public Shared Property ShowCorrected As Boolean
   Public Shared Property EditOnDbl As Boolean
-  Public Shared Property CopyOnDBl As Boolean
+  Public Shared Property CopyOnDbl As Boolean
   Public Shared Property AutoUpdate As Boolean
   ' Set at start from the plug-in's version; not saved.
   Public Shared Property HTTPJolieAvailable As Boolean
@@ -48,7 +48,7 @@ Public Class clsSettings
     m_Exceptions = If(Doc.<Exceptions>.Value, DefaultExceptions)
     ShowCorrected = Doc.<ShowCorrected>.Value = "true"
     EditOnDbl = Doc.<EditOnDbl>.Value = "true"
-    CopyOnDBl = Doc.<CopyOnDbl>.Value = "true"
+    CopyOnDbl = Doc.<CopyOnDbl>.Value = "true"
     AutoUpdate = Doc.<AutoUpdate>.Value = "true"
     JolieAddress = If(Doc.<JolieAddress>.Value, DefaultJolieAddress)
   End Sub
@@ -59,7 +59,7 @@ Public Class clsSettings
                 <Exceptions><%= m_Exceptions %></Exceptions>
                 <ShowCorrected><%= ShowCorrected %></ShowCorrected>
                 <EditOnDbl><%= EditOnDbl %></EditOnDbl>
-                <CopyOnDbl><%= CopyOnDBl %></CopyOnDbl>
+                <CopyOnDbl><%= CopyOnDbl %></CopyOnDbl>
                 <AutoUpdate><%= AutoUpdate %></AutoUpdate>
                 <JolieAddress><%= JolieAddress %></JolieAddress>
               </Settings>

@@ -8,7 +8,7 @@ Public Class winSettings
 
       chkShowCorrected.IsChecked = clsSettings.ShowCorrected
       chkEdit.IsChecked = clsSettings.EditOnDbl
-      chkCopy.IsChecked = clsSettings.CopyOnDBl
+      chkCopy.IsChecked = clsSettings.CopyOnDbl
 
       ' Update automatically can be changed only while Edit is checked.
       chkAuto.IsEnabled = chkEdit.IsChecked.Value
@@ -24,7 +24,7 @@ Public Class winSettings
 
       clsSettings.ShowCorrected = chkShowCorrected.IsChecked.Value
       clsSettings.EditOnDbl = chkEdit.IsChecked.Value
-      clsSettings.CopyOnDBl = chkCopy.IsChecked.Value
+      clsSettings.CopyOnDbl = chkCopy.IsChecked.Value
 
       ' AutoUpdate is saved as True only when Edit and Update automatically are both checked.
       ' Otherwise it is saved as False.

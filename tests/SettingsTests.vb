@@ -13,7 +13,7 @@ Public Class SettingsTests
     clsSettings.SetExceptions(Exceptions)
     clsSettings.ShowCorrected = Switches
     clsSettings.EditOnDbl = Switches
-    clsSettings.CopyOnDBl = Switches
+    clsSettings.CopyOnDbl = Switches
     clsSettings.AutoUpdate = Switches
     clsSettings.JolieAddress = Address
   End Sub
@@ -27,7 +27,7 @@ Public Class SettingsTests
     SetAll("x", True, "http://localhost:1/")
     clsSettings.Load()
     Assert.Equal("a, an, and, as, at, but, by, for, from, in, nor, of, on, or, the, to", clsSettings.Exceptions)
-    Assert.Equal({False, False, False, False}, {clsSettings.ShowCorrected, clsSettings.EditOnDbl, clsSettings.CopyOnDBl, clsSettings.AutoUpdate})
+    Assert.Equal({False, False, False, False}, {clsSettings.ShowCorrected, clsSettings.EditOnDbl, clsSettings.CopyOnDbl, clsSettings.AutoUpdate})
     Assert.Equal("http://localhost:8765/", clsSettings.JolieAddress)
 
     SetAll("von" & vbCrLf & "van der", True, "http://localhost:1234/")
@@ -37,7 +37,7 @@ Public Class SettingsTests
     clsSettings.Load()
     Assert.True(IO.File.Exists(IO.Path.Combine(Folder, "CapitalizationCheck", "Settings.xml")))
     Assert.Equal("von" & vbCrLf & "van der", clsSettings.Exceptions)
-    Assert.Equal({True, True, True, True}, {clsSettings.ShowCorrected, clsSettings.EditOnDbl, clsSettings.CopyOnDBl, clsSettings.AutoUpdate})
+    Assert.Equal({True, True, True, True}, {clsSettings.ShowCorrected, clsSettings.EditOnDbl, clsSettings.CopyOnDbl, clsSettings.AutoUpdate})
     Assert.Equal("http://localhost:1234/", clsSettings.JolieAddress)
   End Sub
 End Class
