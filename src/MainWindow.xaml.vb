@@ -82,7 +82,7 @@ Public Class MainWindow
       If Not IsNothing(e.Error) Then clsError.ShowError(e.Error)
 
       If e.Cancelled Then
-        mnuShowProcessing.Header = $"Aborted!"
+        mnuShowProcessing.Header = "Aborted!"
       Else
         mnuShowProcessing.Header = $"{m_Dict.Count} profiles loaded."
         pbarLoad.Value = 100
@@ -233,15 +233,13 @@ Public Class MainWindow
               ' An empty word from a double space adds nothing, but the space below still does, so
               ' inner double spaces survive and only the ends are trimmed.
               If Word.Length > 0 Then
-                Dim Replace As String = BasicWord
-
                 ' Only the first letter is raised and the rest is kept, so "McCoy" or "DVD" is
                 ' left as it is.
                 Dim CapWord As String = BasicWord.Substring(0, 1).ToUpper
                 If BasicWord.Length > 1 Then
                   CapWord &= BasicWord.Substring(1, BasicWord.Length - 1)
                 End If
-                Word = Word.Replace(Replace, CapWord)
+                Word = Word.Replace(BasicWord, CapWord)
                 Result.Append(Word)
               End If
             End If

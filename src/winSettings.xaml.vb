@@ -28,12 +28,8 @@ Public Class winSettings
 
       ' AutoUpdate is saved as True only when Edit and Update automatically are both checked.
       ' Otherwise it is saved as False.
-      If Not chkEdit.IsChecked.HasValue OrElse chkEdit.IsChecked.Value Then
-        If chkAuto.IsChecked.GetValueOrDefault() AndAlso chkEdit.IsChecked.HasValue Then
-          clsSettings.AutoUpdate = True
-        Else
-          clsSettings.AutoUpdate = False
-        End If
+      If chkEdit.IsChecked AndAlso chkAuto.IsChecked Then
+        clsSettings.AutoUpdate = True
       Else
         clsSettings.AutoUpdate = False
       End If
